@@ -491,6 +491,7 @@ Public Class MainWindow
             ' Save IDs not processed
             e.Cancel = CheckIfRemainingIdsShouldBeSaved()
             If Not e.Cancel Then
+                clsSettings.Notes = txtNotes.Text
                 clsSettings.SaveSettings()
                 clsWindowPosition.SaveWindowPos()
             End If
@@ -503,6 +504,7 @@ Public Class MainWindow
         Try
             ' Load settings
             clsSettings.LoadSettings()
+            txtNotes.Text = clsSettings.Notes
             ' Restore window position
             clsWindowPosition.SetWindowPos()
 
@@ -774,6 +776,7 @@ Public Class MainWindow
                 IsAlive = False
             ElseIf JolieVersion < clsSettings.JolieMinVer Then
                 Dim Msg As String = $"Minimum HTTPJolie version is {clsSettings.JolieMinVer}"
+                MessageBox.Show(Msg, My.Application.Info.ProductName)
                 IsAlive = False
             Else
                 IsAlive = True

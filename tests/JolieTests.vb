@@ -1,0 +1,141 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Xml.Linq
+Imports Microsoft.Win32
+Imports OverviewCheckPlus
+Imports Xunit
+
+''' <summary>
+''' Starts the HTTPJolie stand-in, built beside the tests, on a free port and points the program's
+''' settings at it.
+''' </summary>
+Public Class JolieServer
+    Implements IDisposable
+
+    Public ReadOnly Port As Integer
+    Public ReadOnly Output As New ConcurrentQueue(Of String)
+    Private ReadOnly m_Process As Process
+
+    Public Sub New()
+        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
+        Probe.Start()
+        Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
+        Probe.Stop()
+        Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HTTPJolie.exe")
+        Dim Info As New ProcessStartInfo With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            Info.FileName = "mono"
+            Info.Arguments = $"""{Exe}"" {Port}"
+        Else
+            Info.FileName = Exe
+            Info.Arguments = Port.ToString()
+        End If
+        m_Process = Process.Start(Info)
+        AddHandler m_Process.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then Output.Enqueue(e.Data)
+        m_Process.BeginOutputReadLine()
+        clsSettings.IPAddress = "127.0.0.1"
+        clsSettings.PortNum = Port
+        For Attempt As Integer = 1 To 100
+            If clsJolie.Ping() <> New Version(0, 0) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Process.Kill()
+    End Sub
+End Class
+
+Public Class JolieTests
+    Implements IClassFixture(Of JolieServer)
+
+    Private Const cFirstId As String = "100000000001.1"
+    Private ReadOnly m_Server As JolieServer
+
+    Public Sub New(Server As JolieServer)
+        m_Server = Server
+        clsSettings.IPAddress = "127.0.0.1"
+        clsSettings.PortNum = Server.Port
+    End Sub
+
+    Private Function GetProfile(pid As String) As TCPResult
+        Return clsJolie.GetResult($"?cmd=""xml""&pid=""{pid}""&pers=""True""&raw=""True""&sync=""now""")
+    End Function
+
+    <Fact>
+    Public Sub ProfileXmlHoldsWhatTheWindowShows()
+        Dim Result As TCPResult = GetProfile(cFirstId)
+        Assert.Equal("200", Result.HTTPResult)
+        Dim Dvd As XElement = XDocument.Parse(Result.RawData).Element("DVD")
+        Assert.Equal("The Lighthouse Keeper", Dvd.Element("Title").Value)
+        Assert.Equal("United States", Dvd.Element("ID_LocalityDesc").Value)
+        Assert.StartsWith("<b>A storm", Dvd.Element("Overview").Value)
+        Assert.Equal("404", GetProfile("999999999999.9").HTTPResult)
+    End Sub
+
+    <Fact>
+    Public Sub CollectionsListTheirProfileIds()
+        Dim Custom As TCPResult = clsJolie.GetResult("?cmd=""getdata""&item=""customcollections""")
+        Assert.Equal({"Borrowed"}, XDocument.Parse(Custom.RawData).Descendants("Collection").Select(Function(c) c.Value))
+        ' Split as mnuLoadJolie_Click splits it; the empty last line is dropped there.
+        Dim WishList As TCPResult = clsJolie.GetResult("?cmd=""pidlist""&collection=""Wish List""&raw=""True""")
+        Assert.Equal({"100000000002.2", ""}, WishList.RawData.Split(ControlChars.Lf))
+        Dim Flagged As TCPResult = clsJolie.GetResult("?cmd=""pidlist""&collection=""Flagged""&raw=""True""")
+        Assert.Equal({"100000000003.3", ""}, Flagged.RawData.Split(ControlChars.Lf))
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedOverviewIsWrittenBack()
+        ' Written as btnUpdate_Click writes it: one WriteLine per LF-separated line.
+        Dim TempFile As String = Path.GetTempPath() & Path.GetRandomFileName()
+        Using Writer As New StreamWriter(TempFile)
+            For Each SingleLine As String In ("First line.<i>x</i>" & vbLf & "Second line").Split(ControlChars.Lf)
+                Writer.WriteLine(SingleLine)
+            Next
+        End Using
+        Dim Result As TCPResult = clsJolie.GetResult($"?cmd=""setdata""&pid=""100000000002.2""&field=""overview""&file=""{TempFile}""")
+        File.Delete(TempFile)
+        Assert.Equal("200", Result.HTTPResult)
+        Dim Overview As String = XDocument.Parse(GetProfile("100000000002.2").RawData).Element("DVD").Element("Overview").Value
+        Assert.Equal("First line.<i>x</i>" & vbLf & "Second line", Overview)
+    End Sub
+
+    <Fact>
+    Public Sub SelectProfileReachesTheServer()
+        clsJolie.SelectProfile("100000000003.3")
+        For Attempt As Integer = 1 To 50
+            If m_Server.Output.Any(Function(Line) Line.StartsWith("Selected profile 100000000003.3")) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Contains(m_Server.Output, Function(Line) Line.StartsWith("Selected profile 100000000003.3"))
+    End Sub
+
+    <Fact>
+    Public Sub PingAnswersTheVersionOrZero()
+        Assert.True(clsJolie.Ping() >= clsSettings.JolieMinVer)
+        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
+        Probe.Start()
+        clsSettings.PortNum = CType(Probe.LocalEndpoint, IPEndPoint).Port
+        Probe.Stop()
+        Assert.Equal(New Version(0, 0), clsJolie.Ping())
+    End Sub
+
+    <Fact>
+    Public Sub LoadSettingsFindsTheImagePath()
+        Dim Key As RegistryKey = Registry.CurrentUser.CreateSubKey(clsSettings.cRegKey)
+        Dim OldIp As Object = Key.GetValue("IPAddress")
+        Dim OldPort As Object = Key.GetValue("PortNum")
+        Try
+            Key.SetValue("IPAddress", "127.0.0.1")
+            Key.SetValue("PortNum", m_Server.Port, RegistryValueKind.DWord)
+            clsSettings.IPAddress = String.Empty
+            clsSettings.LoadSettings()
+            Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Images\"), clsSettings.ImagePath)
+        Finally
+            If OldIp Is Nothing Then Key.DeleteValue("IPAddress", False) Else Key.SetValue("IPAddress", OldIp)
+            If OldPort Is Nothing Then Key.DeleteValue("PortNum", False) Else Key.SetValue("PortNum", OldPort, RegistryValueKind.DWord)
+        End Try
+    End Sub
+End Class
