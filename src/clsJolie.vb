@@ -69,7 +69,7 @@ Public Class clsJolie
             Dim RawResult As TCPResult = GetResult($"?cmd=""selectprofile""&pid=""{pid}""")
             If RawResult.HTTPResult <> "200" Then Throw New Exception($"HTTPJolie: {RawResult.Description}")
         Catch ex As Exception
-            ShowError(ex)
+            Call ShowError(ex)
         End Try
     End Sub
 End Class
