@@ -1,4 +1,3 @@
-Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -7,44 +6,11 @@ Imports Microsoft.Win32
 Imports OverviewCheckPlus
 Imports Xunit
 
-''' <summary>
-''' Starts the HTTPJolie stand-in, built beside the tests, on a free port and points the program's
-''' settings at it.
-''' </summary>
 Public Class JolieServer
-    Implements IDisposable
-
-    Public ReadOnly Port As Integer
-    Public ReadOnly Output As New ConcurrentQueue(Of String)
-    Private ReadOnly m_Process As Process
+    Inherits StandIn
 
     Public Sub New()
-        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
-        Probe.Start()
-        Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
-        Probe.Stop()
-        Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HTTPJolie.exe")
-        Dim Info As New ProcessStartInfo With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        If Type.GetType("Mono.Runtime") IsNot Nothing Then
-            Info.FileName = "mono"
-            Info.Arguments = $"""{Exe}"" {Port}"
-        Else
-            Info.FileName = Exe
-            Info.Arguments = Port.ToString()
-        End If
-        m_Process = Process.Start(Info)
-        AddHandler m_Process.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then Output.Enqueue(e.Data)
-        m_Process.BeginOutputReadLine()
-        clsSettings.IPAddress = "127.0.0.1"
-        clsSettings.PortNum = Port
-        For Attempt As Integer = 1 To 100
-            If clsJolie.Ping() <> New Version(0, 0) Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        m_Process.Kill()
+        MyBase.New("HTTPJolie.exe")
     End Sub
 End Class
 

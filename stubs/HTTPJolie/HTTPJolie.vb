@@ -34,15 +34,13 @@ Module HTTPJolie
 
     ''' <summary>
     ''' Writes the registry values that DVD Profiler's install would, where they are missing: its
-    ''' flag-set folder and database name.
+    ''' flag-set folder and database name. The flag-set folder is made to exist even where the
+    ''' value was already there, as the install guarantees it.
     ''' </summary>
     Private Sub RegisterDvdProfiler()
         Using Key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Invelos Software\DVD Profiler")
-            If Key.GetValue("PathFlagSets") Is Nothing Then
-                Dim FlagSets As String = Path.Combine(m_Folder, "FlagSets")
-                Directory.CreateDirectory(FlagSets)
-                Key.SetValue("PathFlagSets", FlagSets)
-            End If
+            If Key.GetValue("PathFlagSets") Is Nothing Then Key.SetValue("PathFlagSets", Path.Combine(m_Folder, "FlagSets"))
+            Directory.CreateDirectory(CStr(Key.GetValue("PathFlagSets")))
             If Key.GetValue("CurrentDatabase") Is Nothing Then Key.SetValue("CurrentDatabase", "Default")
         End Using
     End Sub

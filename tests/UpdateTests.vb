@@ -1,0 +1,39 @@
+Imports System.Net
+Imports OverviewCheckPlus
+Imports Xunit
+
+Public Class UpdateServer
+    Inherits StandIn
+
+    Public Sub New()
+        MyBase.New("UpdateServer.exe")
+    End Sub
+End Class
+
+Public Class UpdateTests
+    Implements IClassFixture(Of UpdateServer)
+
+    Private ReadOnly m_Server As UpdateServer
+
+    Public Sub New(Server As UpdateServer)
+        m_Server = Server
+    End Sub
+
+    <Fact>
+    Public Sub OnlyANewerListedVersionIsOffered()
+        ' The program reaches the stand-in as a web proxy; 127.0.0.1 (HTTPJolie) stays direct.
+        Dim OldProxy As IWebProxy = WebRequest.DefaultWebProxy
+        WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", m_Server.Port) With {.BypassProxyOnLocal = True}
+        ' BuildDictionary leaves its stream open, and Mono frees the connection only when it is
+        ' closed: one connection for each call, or the third waits for the timeout.
+        ServicePointManager.FindServicePoint(New Uri("http://updates.example/"), WebRequest.DefaultWebProxy).ConnectionLimit = 3
+        Try
+            Assert.Equal("1.1.0", clsUpdate.CheckUpdate("OverviewCheckPlus", "1.0.0"))
+            Assert.Equal(String.Empty, clsUpdate.CheckUpdate("OverviewCheckPlus", "1.1.0"))
+            ' Newer only as numbers: 10 > 1.
+            Assert.Equal(String.Empty, clsUpdate.CheckUpdate("OverviewCheckPlus", "1.10.0"))
+        Finally
+            WebRequest.DefaultWebProxy = OldProxy
+        End Try
+    End Sub
+End Class
