@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Xml.Linq
 Imports Microsoft.Win32
 Imports OverviewCheckPlus
@@ -81,10 +79,7 @@ Public Class JolieTests
     <Fact>
     Public Sub PingAnswersTheVersionOrZero()
         Assert.True(clsJolie.Ping() >= clsSettings.JolieMinVer)
-        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
-        Probe.Start()
-        clsSettings.PortNum = CType(Probe.LocalEndpoint, IPEndPoint).Port
-        Probe.Stop()
+        clsSettings.PortNum = StandIn.FreePort()
         Assert.Equal(New Version(0, 0), clsJolie.Ping())
     End Sub
 

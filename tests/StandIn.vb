@@ -15,10 +15,7 @@ Public Class StandIn
     Private ReadOnly m_Process As Process
 
     Public Sub New(ExeName As String)
-        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
-        Probe.Start()
-        Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
-        Probe.Stop()
+        Port = FreePort()
         Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ExeName)
         Dim Info As New ProcessStartInfo With {.UseShellExecute = False, .RedirectStandardOutput = True}
         If Type.GetType("Mono.Runtime") IsNot Nothing Then
@@ -41,6 +38,16 @@ Public Class StandIn
             End Try
         Next
     End Sub
+
+    ''' <summary>
+    ''' A port of 127.0.0.1 that nothing listens on.
+    ''' </summary>
+    Public Shared Function FreePort() As Integer
+        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
+        Probe.Start()
+        FreePort = CType(Probe.LocalEndpoint, IPEndPoint).Port
+        Probe.Stop()
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Process.Kill()

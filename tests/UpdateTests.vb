@@ -30,7 +30,7 @@ Public Class UpdateTests
         Try
             Assert.Equal("1.1.0", clsUpdate.CheckUpdate("OverviewCheckPlus", "1.0.0"))
             Assert.Equal(String.Empty, clsUpdate.CheckUpdate("OverviewCheckPlus", "1.1.0"))
-            ' Newer only as numbers: 10 > 1.
+            ' The parts compare one by one, as numbers: minor 10 is above 1.
             Assert.Equal(String.Empty, clsUpdate.CheckUpdate("OverviewCheckPlus", "1.10.0"))
         Finally
             WebRequest.DefaultWebProxy = OldProxy

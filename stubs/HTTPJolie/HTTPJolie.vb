@@ -3,8 +3,6 @@
 ' OverviewCheckPlus sends from the profiles in Collection.xml beside it. An overview written back
 ' with setdata is kept in memory until the stand-in stops.
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text
 Imports Microsoft.Win32
 
@@ -18,18 +16,7 @@ Module HTTPJolie
         Dim Port As Integer = If(args.Length > 0, CInt(args(0)), 41415)
         m_Collection = XDocument.Load(Path.Combine(m_Folder, "Collection.xml"))
         RegisterDvdProfiler()
-        Dim Listener As New TcpListener(IPAddress.Loopback, Port)
-        Listener.Start()
-        Console.WriteLine($"HTTPJolie stand-in listening on 127.0.0.1:{Port}")
-        Do
-            Using Client As TcpClient = Listener.AcceptTcpClient()
-                Try
-                    Serve(Client.GetStream())
-                Catch ex As Exception
-                    Console.WriteLine(ex.Message)
-                End Try
-            End Using
-        Loop
+        StandInHttp.Listen("HTTPJolie stand-in", Port, AddressOf Answer)
     End Sub
 
     ''' <summary>
@@ -45,29 +32,13 @@ Module HTTPJolie
         End Using
     End Sub
 
-    Private Sub Serve(Stream As NetworkStream)
-        Dim Reader As New StreamReader(Stream, Encoding.ASCII)
-        ' Request line, e.g. GET /?cmd=%22xml%22&pid=%22...%22 HTTP/1.1; the headers are skipped.
-        Dim Target As String = Reader.ReadLine().Split(" "c)(1)
-        Do While Not String.IsNullOrEmpty(Reader.ReadLine())
-        Loop
+    Private Function Answer(Method As String, Target As String, ByRef Status As Integer) As String
+        ' The target is e.g. /?cmd=%22xml%22&pid=%22...%22; the values are quoted.
         Dim Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         For Each Pair As String In Target.Substring(Target.IndexOf("?") + 1).Split("&"c)
             Dim Parts As String() = Pair.Split({"="c}, 2)
             If Parts.Length = 2 Then Values(Uri.UnescapeDataString(Parts(0))) = Uri.UnescapeDataString(Parts(1)).Trim(""""c)
         Next
-        Dim Status As Integer = 200
-        Dim Body As String = Answer(Values, Status)
-        Dim BodyBytes As Byte() = Encoding.UTF8.GetBytes(Body)
-        Dim Head As String = $"HTTP/1.0 {Status} {If(Status = 200, "OK", If(Status = 404, "Not Found", "Bad Request"))}" & vbCrLf &
-                             "Content-Type: text/plain; charset=utf-8" & vbCrLf &
-                             $"Content-Length: {BodyBytes.Length}" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf
-        Dim HeadBytes As Byte() = Encoding.ASCII.GetBytes(Head)
-        Stream.Write(HeadBytes, 0, HeadBytes.Length)
-        Stream.Write(BodyBytes, 0, BodyBytes.Length)
-    End Sub
-
-    Private Function Answer(Values As Dictionary(Of String, String), ByRef Status As Integer) As String
         Dim Cmd As String = Value(Values, "cmd")
         Dim Item As String = Value(Values, "item")
         Dim Profile As XElement = m_Collection.Root.Elements("DVD").FirstOrDefault(Function(d) d.Element("ID").Value = Value(Values, "pid"))
