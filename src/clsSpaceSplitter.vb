@@ -48,7 +48,7 @@ Public Class clsSpaceSplitter
         Try
             Dim Pos As Integer = 0
 
-            Do
+            Do While Pos < m_WordList.Count
                 Dim Word As String = m_WordList(Pos)
                 Dim LastChar As String = Word.Substring(Word.Length - 1, 1)
                 Dim NewWord As String = Word.Substring(0, Word.Length - 1)
@@ -58,7 +58,7 @@ Public Class clsSpaceSplitter
                     m_WordList.Insert(Pos + 1, LastChar)
                 End If
                 Pos += 1
-            Loop Until (Pos = m_WordList.Count)
+            Loop
 
         Catch ex As Exception
             Call ShowError(ex)

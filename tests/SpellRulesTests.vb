@@ -30,6 +30,8 @@ Public Class SpellRulesTests
         Assert.Equal({"well-known", " ", "-", "x", " ", "<i>", "y", "-", "</i>", " ", "'", "tis"}, clsSpaceSplitter.Split("well-known -x <i>y-</i> 'tis"))
         ' Punctuation stands alone; a break character kept inside a word is split off its end.
         Assert.Equal({"Stop", "?", "!", " ", "well", "-", "."}, clsSpaceSplitter.Split("Stop?! well-."))
+        ' An empty text gives no tokens.
+        Assert.Empty(clsSpaceSplitter.Split(""))
     End Sub
 
     <Fact>
