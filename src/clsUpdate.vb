@@ -80,28 +80,31 @@ CurrentVersion As String) As String
         Dim Result As Boolean = False
         Try
             dict = New Dictionary(Of String, String)()
-            Dim wc As New WebClient()
+            Using wc As New WebClient()
 
-            Dim strm As IO.Stream
-            Try
-                wc.Headers.Add("User-Agent: Other")
-                strm = wc.OpenRead(VersionFile)
-            Catch ex As Exception
-                Return False
-            End Try
+                Dim strm As IO.Stream
+                Try
+                    wc.Headers.Add("User-Agent: Other")
+                    strm = wc.OpenRead(VersionFile)
+                Catch ex As Exception
+                    Return False
+                End Try
 
-            Dim sr As New IO.StreamReader(strm)
-            Dim items As String()
+                ' Closing the reader closes the stream, and with it the connection.
+                Using sr As New IO.StreamReader(strm)
+                    Dim items As String()
 
-            While sr.Peek() >= 0
-                items =
-                sr.ReadLine().Split()
+                    While sr.Peek() >= 0
+                        items =
+                        sr.ReadLine().Split()
 
-                If items.Count = 2 Then
-                    dict.Add(items(0), items(1))
-                    Result = True
-                End If
-            End While
+                        If items.Count = 2 Then
+                            dict.Add(items(0), items(1))
+                            Result = True
+                        End If
+                    End While
+                End Using
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try

@@ -24,14 +24,13 @@ Public Class UpdateTests
         ' The program reaches the stand-in as a web proxy; 127.0.0.1 (HTTPJolie) stays direct.
         Dim OldProxy As IWebProxy = WebRequest.DefaultWebProxy
         WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", m_Server.Port) With {.BypassProxyOnLocal = True}
-        ' BuildDictionary leaves its stream open, and Mono frees the connection only when it is
-        ' closed: one connection for each call, or the third waits for the timeout.
-        ServicePointManager.FindServicePoint(New Uri("http://updates.example/"), WebRequest.DefaultWebProxy).ConnectionLimit = 3
         Try
-            Assert.Equal("1.1.0", clsUpdate.CheckUpdate("OverviewCheckPlus", "1.0.0"))
             Assert.Equal(String.Empty, clsUpdate.CheckUpdate("OverviewCheckPlus", "1.1.0"))
             ' The parts compare one by one, as numbers: minor 10 is above 1.
             Assert.Equal(String.Empty, clsUpdate.CheckUpdate("OverviewCheckPlus", "1.10.0"))
+            ' Two connections are allowed to a server: a check that left its connection open would
+            ' leave this third one waiting for the timeout, and empty.
+            Assert.Equal("1.1.0", clsUpdate.CheckUpdate("OverviewCheckPlus", "1.0.0"))
         Finally
             WebRequest.DefaultWebProxy = OldProxy
         End Try
