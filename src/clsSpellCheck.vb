@@ -123,6 +123,7 @@ Public Class clsSpellCheck
                         run.Tag = eRunStatus.Name
                     Else
                         If Correct Then
+                            run.TextDecorations = Nothing
                             run.Tag = eRunStatus.Good
                         Else
                             run.TextDecorations = m_tdCollRed
