@@ -30,16 +30,17 @@ Public Class clsSettings
         Try
             ' CreateSubKey makes the key on first run, so all defaults below apply. SaveSettings
             ' opens the key without creating it, so LoadSettings must have run first.
-            Dim rk As RegistryKey = Registry.CurrentUser.CreateSubKey(cRegKey)
-            Notes = CStr(rk.GetValue(cNotes, String.Empty))
-            FontSize = CDbl(rk.GetValue(cFontSize, 12))
-            ' GetIpAddress is evaluated as an argument, so the DNS lookup runs on every load even
-            ' when a value is stored.
-            IPAddress = CStr(rk.GetValue(cIPAddress, GetIpAddress))
-            PortNum = CInt(rk.GetValue(cPortNum, 41415))
-            ' Stays empty when HTTPJolie cannot be reached.
-            ImagePath = GetImagePath()
-            SpecialCharacters = CStr(rk.GetValue(cSpecialCharacters, ""))
+            Using rk As RegistryKey = Registry.CurrentUser.CreateSubKey(cRegKey)
+                Notes = CStr(rk.GetValue(cNotes, String.Empty))
+                FontSize = CDbl(rk.GetValue(cFontSize, 12))
+                ' GetIpAddress is evaluated as an argument, so the DNS lookup runs on every load even
+                ' when a value is stored.
+                IPAddress = CStr(rk.GetValue(cIPAddress, GetIpAddress))
+                PortNum = CInt(rk.GetValue(cPortNum, 41415))
+                ' Stays empty when HTTPJolie cannot be reached.
+                ImagePath = GetImagePath()
+                SpecialCharacters = CStr(rk.GetValue(cSpecialCharacters, ""))
+            End Using
         Catch ex As Exception
             Call ShowError(ex)
         End Try
@@ -47,14 +48,15 @@ Public Class clsSettings
 
     Public Shared Sub SaveSettings()
         Try
-            Dim rk As RegistryKey = Registry.CurrentUser.OpenSubKey(cRegKey, True)
-            rk.SetValue(cNotes, Notes)
-            ' A DWord holds only whole numbers, so a fractional font size is rounded when saved;
-            ' for example, 12.6 is stored as 13.
-            rk.SetValue(cFontSize, FontSize, RegistryValueKind.DWord)
-            rk.SetValue(cIPAddress, IPAddress)
-            rk.SetValue(cPortNum, PortNum, RegistryValueKind.DWord)
-            rk.SetValue(cSpecialCharacters, SpecialCharacters)
+            Using rk As RegistryKey = Registry.CurrentUser.OpenSubKey(cRegKey, True)
+                rk.SetValue(cNotes, Notes)
+                ' A DWord holds only whole numbers, so a fractional font size is rounded when saved;
+                ' for example, 12.6 is stored as 13.
+                rk.SetValue(cFontSize, FontSize, RegistryValueKind.DWord)
+                rk.SetValue(cIPAddress, IPAddress)
+                rk.SetValue(cPortNum, PortNum, RegistryValueKind.DWord)
+                rk.SetValue(cSpecialCharacters, SpecialCharacters)
+            End Using
         Catch ex As Exception
             Call ShowError(ex)
         End Try
