@@ -36,7 +36,7 @@ Public Class MainWindow
     Private m_LastIdShown As String
     Private m_Locality As String
     Private m_NumFixedContext As Integer
-    Private m_Overview As String
+    Private m_Overview As String = String.Empty
     Private m_PageStatus As clsSpellCheck.eRunStatus
     Private m_Speller As New clsSpellCheck
     Private WithEvents m_StateChangedTimer As New DispatcherTimer
@@ -145,10 +145,10 @@ Public Class MainWindow
         Dim Result As TCPResult = Await Task.Run(Function() clsJolie.GetResult(Query))
         spButtons.IsEnabled = True
         pbarWait.Visibility = Visibility.Collapsed
+        File.Delete(TempFile)
         ' HTTPResult is compared as a string. The edit counts as saved, and Update is disabled,
         ' only on "200".
         If Result.HTTPResult = "200" Then
-            File.Delete(TempFile)
             btnUpdate.IsEnabled = False
             m_ChangedProfiles.Add($"{m_IdArray(m_IdIndex)}")
         Else
@@ -357,8 +357,8 @@ Public Class MainWindow
                     ClearAll()
                     m_KeptIds.Clear()
                     Dim JolieResult As TCPResult = Await Task.Run(Function() clsJolie.GetResult(Query))
+                    pbarWait.Visibility = Visibility.Collapsed
                     If JolieResult.HTTPResult = "200" Then
-                        pbarWait.Visibility = Visibility.Collapsed
                         mnuSave.IsEnabled = True
                         m_AllIdsProcessed = False
                         m_IdIndex = -1
@@ -432,6 +432,7 @@ Public Class MainWindow
 
             SaveSetting = Registry.CurrentUser.OpenSubKey("SOFTWARE\Invelos Software\DVD Profiler")
             Path = CStr(SaveSetting.GetValue("PathFlagSets"))
+            SaveSetting.Close()
 
             Dim dlg As New SaveFileDialog
             dlg.DefaultExt = "lst"
@@ -512,6 +513,7 @@ Public Class MainWindow
             Dim SaveSetting As RegistryKey
             SaveSetting = Registry.CurrentUser.OpenSubKey("SOFTWARE\Invelos Software\DVD Profiler")
             m_FlagPath = CStr(SaveSetting.GetValue("PathFlagSets"))
+            SaveSetting.Close()
             ' Add custom characters
             AddCustomCharacters(True)
             ' Check that HTTPJolie is alive
@@ -1026,13 +1028,13 @@ Public Class MainWindow
                     RunStatus = CurrentRun.Tag
                     ' Page status precedence is Bad over Name over Maybe over Good. NoDictionary
                     ' overwrites whatever came before; after that only a later Bad run can replace
-                    ' it, since Name and Maybe only replace Good.
+                    ' it, since Name replaces only Maybe and Good, and Maybe only Good.
                     If RunStatus = clsSpellCheck.eRunStatus.Bad Then
                         ' Bad beats everything else
                         m_PageStatus = clsSpellCheck.eRunStatus.Bad
                     ElseIf RunStatus = clsSpellCheck.eRunStatus.Name Then
                         ' Browm beats maybe and good
-                        If m_PageStatus = clsSpellCheck.eRunStatus.Good Then
+                        If m_PageStatus = clsSpellCheck.eRunStatus.Good OrElse m_PageStatus = clsSpellCheck.eRunStatus.Maybe Then
                             m_PageStatus = clsSpellCheck.eRunStatus.Name
                         End If
                     ElseIf RunStatus = clsSpellCheck.eRunStatus.Maybe Then
