@@ -48,7 +48,8 @@ Partial Public Class winLoadJolie
     End Sub
 
     Private Sub lstCollections_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles lstCollections.MouseDoubleClick
-        DialogResult = True
+        ' Like OK, only once a collection is chosen.
+        If btnOK.IsEnabled Then DialogResult = True
     End Sub
 
     ''' <summary>

@@ -12,12 +12,11 @@ Partial Public Class winSettings
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         Try
             ' Parsed only to validate, before anything is stored. Bad input keeps the window open.
-            ' If no font size is selected, the port and address are already stored when the
-            ' general error closes the dialog.
+            ' If no font size is selected, the stored size stays.
             Dim address As IPAddress = IPAddress.Parse(txtIpAddress.Text)
             clsSettings.PortNum = CInt(txtPortNo.Text)
             clsSettings.IPAddress = txtIpAddress.Text
-            clsSettings.FontSize = CType(cboFontSize.SelectedItem, ComboBoxItem).Content
+            If cboFontSize.SelectedItem IsNot Nothing Then clsSettings.FontSize = CType(cboFontSize.SelectedItem, ComboBoxItem).Content
             clsSettings.SpecialCharacters = txtSpecialCharacters.Text
             DialogResult = True
         Catch ex As InvalidCastException
