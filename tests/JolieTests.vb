@@ -85,18 +85,24 @@ Public Class JolieTests
 
     <Fact>
     Public Sub LoadSettingsFindsTheImagePath()
-        Dim Key As RegistryKey = Registry.CurrentUser.CreateSubKey(clsSettings.cRegKey)
-        Dim OldIp As Object = Key.GetValue("IPAddress")
-        Dim OldPort As Object = Key.GetValue("PortNum")
-        Try
+        Dim OldIp As Object
+        Dim OldPort As Object
+        ' Under Mono, LoadSettings closing its key closes every key open on the same path.
+        Using Key As RegistryKey = Registry.CurrentUser.CreateSubKey(clsSettings.cRegKey)
+            OldIp = Key.GetValue("IPAddress")
+            OldPort = Key.GetValue("PortNum")
             Key.SetValue("IPAddress", "127.0.0.1")
             Key.SetValue("PortNum", m_Server.Port, RegistryValueKind.DWord)
+        End Using
+        Try
             clsSettings.IPAddress = String.Empty
             clsSettings.LoadSettings()
             Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Images\"), clsSettings.ImagePath)
         Finally
-            If OldIp Is Nothing Then Key.DeleteValue("IPAddress", False) Else Key.SetValue("IPAddress", OldIp)
-            If OldPort Is Nothing Then Key.DeleteValue("PortNum", False) Else Key.SetValue("PortNum", OldPort, RegistryValueKind.DWord)
+            Using Key As RegistryKey = Registry.CurrentUser.CreateSubKey(clsSettings.cRegKey)
+                If OldIp Is Nothing Then Key.DeleteValue("IPAddress", False) Else Key.SetValue("IPAddress", OldIp)
+                If OldPort Is Nothing Then Key.DeleteValue("PortNum", False) Else Key.SetValue("PortNum", OldPort, RegistryValueKind.DWord)
+            End Using
         End Try
     End Sub
 End Class
