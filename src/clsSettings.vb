@@ -33,8 +33,8 @@ Public Class clsSettings
             Using rk As RegistryKey = Registry.CurrentUser.CreateSubKey(cRegKey)
                 Notes = CStr(rk.GetValue(cNotes, String.Empty))
                 FontSize = CDbl(rk.GetValue(cFontSize, 12))
-                ' GetIpAddress is evaluated as an argument, so the DNS lookup runs on every load even
-                ' when a value is stored.
+                ' GetIpAddress is evaluated as an argument, so the DNS lookup runs on every load
+                ' even when a value is stored.
                 IPAddress = CStr(rk.GetValue(cIPAddress, GetIpAddress))
                 PortNum = CInt(rk.GetValue(cPortNum, 41415))
                 ' Stays empty when HTTPJolie cannot be reached.
