@@ -46,13 +46,13 @@ Public Class clsSpellCheck
         Next
     End Sub
 
-    Private Function BuildDecoration(color As Brush, Dotted As Boolean) As TextDecorationCollection
+    Private Function BuildDecoration(color As Brush, Dashed As Boolean) As TextDecorationCollection
         Dim Result As New TextDecorationCollection
         Try
             Dim myTextDecoration As New TextDecoration
             Dim myPen As New Pen With {.Brush = color, .Thickness = 3, .DashStyle = DashStyles.Dash}
 
-            If Not Dotted Then myPen.DashStyle = DashStyles.Solid
+            If Not Dashed Then myPen.DashStyle = DashStyles.Solid
 
             myTextDecoration.Pen = myPen
             myTextDecoration.PenOffset = 1
@@ -67,7 +67,6 @@ Public Class clsSpellCheck
     End Function
 
     Private Function Check(run As Windows.Documents.Run, First As Boolean) As Windows.Documents.Run
-        Dim Result As Windows.Documents.Run = run
         Try
             Dim Correct As Boolean = False
             Dim NameFound As Boolean = False
@@ -91,7 +90,7 @@ Public Class clsSpellCheck
                     If RunText.Length <= 1 Then
                         Correct = True
                     Else
-                        If CBool(spellChecker.Spell(RunText) OrElse g_KnownWords.HasWord(RunText) OrElse IsNumeric(RunText)) Then
+                        If spellChecker.Spell(RunText) OrElse g_KnownWords.HasWord(RunText) OrElse IsNumeric(RunText) Then
                             Correct = True
                         Else
                             ' English only: a possessive "'s" is stripped and the base word
@@ -99,18 +98,18 @@ Public Class clsSpellCheck
                             ' checked as "DVD".
                             If RunText.Length > 2 AndAlso RunText.EndsWith("'s") AndAlso g_EnglishLocalities.Contains(m_Locality) Then
                                 Dim TempText As String = RunText.Substring(0, RunText.Length - 2)
-                                If CBool(g_KnownWords.HasWord(TempText) OrElse spellChecker.Spell(TempText)) Then Correct = True
+                                If g_KnownWords.HasWord(TempText) OrElse spellChecker.Spell(TempText) Then Correct = True
                             ElseIf RunText.EndsWith("s") AndAlso g_EnglishLocalities.Contains(m_Locality) Then
                                 Dim TempText As String = RunText.Substring(0, RunText.Length - 1)
-                                If CBool(g_KnownWords.HasWord(TempText) OrElse spellChecker.Spell(TempText)) Then Correct = True
+                                If g_KnownWords.HasWord(TempText) OrElse spellChecker.Spell(TempText) Then Correct = True
                             End If
 
                             ' A capitalised word that is not all capitals counts as a name, unless
                             ' it is the first run or directly follows an ender run. "Paris" turns
                             ' green, while "NASA" stays red unless known.
                             If Not Correct AndAlso Not First Then
-                                Dim LowerCaseText As String = RunText.Substring(0, 1)
-                                If Char.IsLetter(LowerCaseText) AndAlso Char.IsUpper(LowerCaseText) AndAlso RunText <> RunText.ToUpper Then
+                                Dim FirstChar As String = RunText.Substring(0, 1)
+                                If Char.IsLetter(FirstChar) AndAlso Char.IsUpper(FirstChar) AndAlso RunText <> RunText.ToUpper Then
                                     Correct = True
                                     NameFound = True
                                 End If
@@ -138,7 +137,7 @@ Public Class clsSpellCheck
         Catch ex As Exception
             Call ShowError(ex)
         End Try
-        Return Result
+        Return run
     End Function
 
     ''' <summary>
@@ -152,13 +151,13 @@ Public Class clsSpellCheck
                 Lang = FallbackCheck(Lang)
                 If m_avaliableLanguages.Values.Contains(Lang) Then
                     Dim AddedWordsPath As String = String.Format("{0}\AddedWords-{1}.txt", g_AppDataPath, Lang)
-                    Dim m_spellChecker As New Hunspell(String.Format("{0}\Dictionaries/{1}.aff", My.Application.Info.DirectoryPath, Lang), String.Format("{0}\Dictionaries/{1}.dic", My.Application.Info.DirectoryPath, Lang))
-                    m_SpellDicts.Add(Locality, m_spellChecker)
+                    Dim SpellChecker As New Hunspell(String.Format("{0}\Dictionaries/{1}.aff", My.Application.Info.DirectoryPath, Lang), String.Format("{0}\Dictionaries/{1}.dic", My.Application.Info.DirectoryPath, Lang))
+                    m_SpellDicts.Add(Locality, SpellChecker)
                     If File.Exists(AddedWordsPath) Then
                         ' Words from the per-language AddedWords file are added to the in-memory
                         ' dictionary every time it is loaded.
                         For Each Word As String In File.ReadAllLines(AddedWordsPath)
-                            m_spellChecker.Add(Word)
+                            SpellChecker.Add(Word)
                         Next
                     End If
                 End If
@@ -262,20 +261,19 @@ Public Class clsSpellCheck
             Dim NewSentence As Boolean = True
 
             For Pos As Integer = 0 To Runs.Count - 1
-                Dim RR As Windows.Documents.Run = Runs(Pos)
-                Dim rrt As String = RR.Text
+                Dim CurrentRun As Windows.Documents.Run = Runs(Pos)
                 ' Resets any tag left from an earlier check.
-                RR.Tag = eRunStatus.None
+                CurrentRun.Tag = eRunStatus.None
                 If NewSentence Then
                     NewSentence = False
                     First = True
                 Else
                     First = False
                 End If
-                If IsEnder(RR.Text) Then
+                If IsEnder(CurrentRun.Text) Then
                     NewSentence = True
                 End If
-                Call Result.Add(Check(RR, First))
+                Call Result.Add(Check(CurrentRun, First))
             Next
 
             ' Second pass: any non-good text appearing more than once turns orange. For example,
@@ -284,23 +282,23 @@ Public Class clsSpellCheck
             Dim Guesses As New SortedList(Of String, Integer)
 
             For Pos As Integer = 0 To Runs.Count - 1
-                Dim TMPW As Windows.Documents.Run = Runs(Pos)
-                If TMPW.Tag <> eRunStatus.Good AndAlso TMPW.Tag <> eRunStatus.DoubleSpace Then
-                    If Guesses.ContainsKey(TMPW.Text) Then
-                        Guesses(TMPW.Text) = Guesses(TMPW.Text) + 1
+                Dim CurrentRun As Windows.Documents.Run = Runs(Pos)
+                If CurrentRun.Tag <> eRunStatus.Good AndAlso CurrentRun.Tag <> eRunStatus.DoubleSpace Then
+                    If Guesses.ContainsKey(CurrentRun.Text) Then
+                        Guesses(CurrentRun.Text) = Guesses(CurrentRun.Text) + 1
                     Else
-                        Call Guesses.Add(TMPW.Text, 1)
+                        Call Guesses.Add(CurrentRun.Text, 1)
                     End If
                 End If
             Next
             For Pos As Integer = 0 To Runs.Count - 1
-                Dim TMPW As Windows.Documents.Run = Runs(Pos)
-                If TMPW.Tag <> eRunStatus.NoDictionary AndAlso TMPW.Tag <> eRunStatus.Good AndAlso TMPW.Tag <> eRunStatus.DoubleSpace AndAlso TMPW.Tag <> eRunStatus.Dash Then
+                Dim CurrentRun As Windows.Documents.Run = Runs(Pos)
+                If CurrentRun.Tag <> eRunStatus.NoDictionary AndAlso CurrentRun.Tag <> eRunStatus.Good AndAlso CurrentRun.Tag <> eRunStatus.DoubleSpace AndAlso CurrentRun.Tag <> eRunStatus.Dash Then
                     ' The key always exists, because the counting loop accepted every run that
                     ' this stricter filter accepts.
-                    If Guesses(TMPW.Text) > 1 Then
-                        TMPW.Tag = eRunStatus.Maybe
-                        TMPW.TextDecorations = m_tdCollOrange
+                    If Guesses(CurrentRun.Text) > 1 Then
+                        CurrentRun.Tag = eRunStatus.Maybe
+                        CurrentRun.TextDecorations = m_tdCollOrange
                     End If
                 End If
             Next
