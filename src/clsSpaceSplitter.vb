@@ -11,10 +11,9 @@ Public Class clsSpaceSplitter
     Private Const cItalicStart As String = "<i>"
     Private Const cItalicEnd As String = "</i>"
 
-    Public Shared Function Split(Indata As String) As List(Of String)
+    Public Shared Function Split(InString As String) As List(Of String)
         Dim Location As Integer
 
-        Dim InString As String = Indata
         Try
             m_WordList = New List(Of String)
 
@@ -75,11 +74,11 @@ Public Class clsSpaceSplitter
                 Dim sb As New StringBuilder()
                 Dim Pos As Integer = 0
 
-                Dim CheckWord As String
+                Dim RemainingText As String
                 Dim CheckChar As String
                 Do
-                    CheckWord = word.Substring(Pos, word.Length - Pos)
-                    If CheckWord.StartsWith(cBoldStart) OrElse CheckWord.StartsWith(cItalicStart) Then
+                    RemainingText = word.Substring(Pos, word.Length - Pos)
+                    If RemainingText.StartsWith(cBoldStart) OrElse RemainingText.StartsWith(cItalicStart) Then
                         If sb.ToString <> String.Empty Then
                             Call m_WordList.Add(sb.ToString)
                             sb.Clear()
@@ -87,18 +86,18 @@ Public Class clsSpaceSplitter
 
                         ' Opening tags are 3 characters long and closing tags are 4. Any pending
                         ' word is flushed first so tags never join a word.
-                        Call m_WordList.Add(CheckWord.Substring(0, 3))
+                        Call m_WordList.Add(RemainingText.Substring(0, 3))
                         Pos += 3
-                    ElseIf CheckWord.StartsWith(cBoldEnd) OrElse CheckWord.StartsWith(cItalicEnd) Then
+                    ElseIf RemainingText.StartsWith(cBoldEnd) OrElse RemainingText.StartsWith(cItalicEnd) Then
                         If sb.ToString <> String.Empty Then
                             Call m_WordList.Add(sb.ToString)
                             sb.Clear()
                         End If
 
-                        Call m_WordList.Add(CheckWord.Substring(0, 4))
+                        Call m_WordList.Add(RemainingText.Substring(0, 4))
                         Pos += 4
                     Else
-                        CheckChar = CheckWord.Substring(0, 1)
+                        CheckChar = RemainingText.Substring(0, 1)
                         If Char.IsLetterOrDigit(CheckChar) Then
                             Call sb.Append(CheckChar)
                             Pos += 1

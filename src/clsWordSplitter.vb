@@ -11,7 +11,7 @@ Public Class clsWordSplitter
 
     Dim BoldMode As Boolean = False
     Dim ItalicMode As Boolean = False
-    Dim win As New List(Of Run)
+    Dim Runs As New List(Of Run)
 
     Try
       Dim Words As List(Of String) = clsSpaceSplitter.Split(Text)
@@ -43,7 +43,7 @@ Public Class clsWordSplitter
           Dim oWord As Run = New Run(item)
           If BoldMode Then oWord.FontWeight = Windows.FontWeights.Bold
           If ItalicMode Then oWord.FontStyle = Windows.FontStyles.Italic
-          win.Add(oWord)
+          Runs.Add(oWord)
 
         End If
 
@@ -52,7 +52,7 @@ Public Class clsWordSplitter
     Catch ex As Exception : clsError.ShowError(ex)
     End Try
 
-    Return win
+    Return Runs
 
   End Function
 
