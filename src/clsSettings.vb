@@ -96,9 +96,8 @@ Public Class clsSettings
             If (clsJolie.Ping() <> New Version(0, 0)) Then
                 Dim RawResult As TCPResult = clsJolie.GetResult("?cmd=""getinfo""&item=""database""")
                 If RawResult.HTTPResult = "200" Then
-                    Dim linfo As String = RawResult.RawData
                     Dim dbinfo As XmlDocument = New XmlDocument
-                    dbinfo.LoadXml(linfo)
+                    dbinfo.LoadXml(RawResult.RawData)
                     ' The trailing backslash lets image file names be appended directly.
                     Result = System.IO.Path.Combine(dbinfo.SelectSingleNode("DatabaseInfo/DBpath").InnerText, "Images\")
                 Else
