@@ -150,7 +150,7 @@ Public Class MainWindow
         ' only on "200".
         If Result.HTTPResult = "200" Then
             btnUpdate.IsEnabled = False
-            m_ChangedProfiles.Add($"{m_IdArray(m_IdIndex)}")
+            m_ChangedProfiles.Add(m_IdArray(m_IdIndex))
         Else
             MessageBox.Show($"Update failed. ({Result.Description})", My.Application.Info.ProductName, MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End If
@@ -161,7 +161,7 @@ Public Class MainWindow
         Try
             ' Goes through the clipboard and Paste so the character takes the formatting at the
             ' caret. Whatever the clipboard held before is replaced.
-            Clipboard.SetText(CStr(CType(sender, Button).Content.trim))
+            Clipboard.SetText(CStr(CType(sender, Button).Content.Trim))
             rtbOverview.Focus()
             rtbOverview.Paste()
         Catch ex As Exception
@@ -427,12 +427,12 @@ Public Class MainWindow
     Private Sub mnuSave_Click(sender As Object, e As RoutedEventArgs) Handles mnuSave.Click
         ' Save remaining IDs to file to allow for later continuation
         Try
-            Dim SaveSetting As RegistryKey
+            Dim ProfilerKey As RegistryKey
             Dim Path As String
 
-            SaveSetting = Registry.CurrentUser.OpenSubKey("SOFTWARE\Invelos Software\DVD Profiler")
-            Path = CStr(SaveSetting.GetValue("PathFlagSets"))
-            SaveSetting.Close()
+            ProfilerKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Invelos Software\DVD Profiler")
+            Path = CStr(ProfilerKey.GetValue("PathFlagSets"))
+            ProfilerKey.Close()
 
             Dim dlg As New SaveFileDialog
             dlg.DefaultExt = "lst"
@@ -467,13 +467,13 @@ Public Class MainWindow
             Dim dlg As New winSettings
             ' The old size is captured first so the overview is rebuilt only when the font size
             ' changed.
-            Dim FontSize = CInt(clsSettings.FontSize)
+            Dim OldFontSize = CInt(clsSettings.FontSize)
             Dim Result As Boolean? = dlg.ShowDialog()
             If Result Then
                 ' New settings
                 AddCustomCharacters(True)
                 ' New font size?
-                If clsSettings.FontSize <> FontSize Then
+                If clsSettings.FontSize <> OldFontSize Then
                     rtbOverview.FontSize = clsSettings.FontSize
                     ShowOverview()
                 End If
@@ -510,14 +510,14 @@ Public Class MainWindow
             clsWindowPosition.SetWindowPos()
 
             ' Get flag set path
-            Dim SaveSetting As RegistryKey
-            SaveSetting = Registry.CurrentUser.OpenSubKey("SOFTWARE\Invelos Software\DVD Profiler")
-            m_FlagPath = CStr(SaveSetting.GetValue("PathFlagSets"))
-            SaveSetting.Close()
+            Dim ProfilerKey As RegistryKey
+            ProfilerKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Invelos Software\DVD Profiler")
+            m_FlagPath = CStr(ProfilerKey.GetValue("PathFlagSets"))
+            ProfilerKey.Close()
             ' Add custom characters
             AddCustomCharacters(True)
             ' Check that HTTPJolie is alive
-            If CheckForJulie() Then
+            If CheckForJolie() Then
                 ' Create application dir if not present
                 clsCommon.g_AppDataPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Jane Doe\OverviewCheckPlus"
                 If Not Directory.Exists(clsCommon.g_AppDataPath) Then Directory.CreateDirectory(clsCommon.g_AppDataPath)
@@ -719,24 +719,24 @@ Public Class MainWindow
             If SpecString.Length > 0 Then
                 sepSpec.Visibility = Visibility.Visible
                 For I = 0 To SpecString.Length - 1
-                    Dim [Char] As String
+                    Dim Character As String
                     Dim NewBut As Button
-                    [Char] = SpecString.Substring(I, 1)
-                    If Not Exclusions.Contains([Char]) Then
+                    Character = SpecString.Substring(I, 1)
+                    If Not Exclusions.Contains(Character) Then
                         If ToLower Then
                             ' Padded with spaces like the fixed buttons, and CharacterButton_Click
                             ' trims before copying. CharList is checked after the case change, so
                             ' "a" and "A" give one button.
-                            [Char] = $" {[Char].ToLower} "
+                            Character = $" {Character.ToLower} "
                         Else
-                            [Char] = $" {[Char].ToUpper} "
+                            Character = $" {Character.ToUpper} "
                         End If
-                        If Not CharList.Contains([Char]) Then
-                            CharList.Add([Char])
+                        If Not CharList.Contains(Character) Then
+                            CharList.Add(Character)
                             NewBut = New Button
-                            NewBut.Content = [Char]
+                            NewBut.Content = Character
                             NewBut.Width = 27
-                            Select Case clsCharacters.GetCharacterSupport([Char])
+                            Select Case clsCharacters.GetCharacterSupport(Character)
                                 Case clsCharacters.CharacterSupport.Works
                                     ' No color
                                 Case clsCharacters.CharacterSupport.MayBeTransliterated
@@ -759,11 +759,11 @@ Public Class MainWindow
         End Try
     End Sub
 
-    Private Function CheckForJulie() As Boolean
+    Private Function CheckForJolie() As Boolean
 
         Dim IsAlive As Boolean = True
         Try
-            ' Verify that HTTPJulie is installed and running
+            ' Verify that HTTPJolie is installed and running
             Dim JolieVersion As Version = clsJolie.Ping
             ' Ping returning version 0.0 is treated as no contact. The settings dialog is offered
             ' before the window closes.
@@ -860,7 +860,7 @@ Public Class MainWindow
             spButtons.IsEnabled = True
             pbarWait.Visibility = Visibility.Collapsed
             If Result.HTTPResult = "200" Then
-                Dim ProfileXml As XDocument = XDocument.Parse(Result.RawData.Replace("'", "'"))
+                Dim ProfileXml As XDocument = XDocument.Parse(Result.RawData)
                 Dim DvdElement As XElement = ProfileXml.Element("DVD")
                 Dim Overview As String = DvdElement.Element("Overview").Value
                 Dim ProfileTitle As String = DvdElement.Element("Title").Value
@@ -944,7 +944,7 @@ Public Class MainWindow
         Try
             ' Reads the document back, so typed edits and replaced runs become the new m_Overview.
             ' TrimEnd drops trailing blanks and line breaks.
-            m_Overview = CStr(m_InvelosConverter.RtfToInvelos(rtbOverview.Document)).TrimEnd()
+            m_Overview = m_InvelosConverter.RtfToInvelos(rtbOverview.Document).TrimEnd()
             ShowOverview()
             btnRecheck.IsEnabled = False
         Catch ex As Exception
@@ -1013,7 +1013,7 @@ Public Class MainWindow
                 ' Disable special commands in Context menu
                 cmnuDoubleSpace.IsEnabled = False
                 cmnuDash.IsEnabled = False
-                ' Clear lists of suspicious k¨minus signs and double spaces
+                ' Clear lists of suspicious minus signs and double spaces
                 ' Since they will be populated during SpellCheck
                 m_DoubleSpaceRuns.Clear()
                 m_DashRuns.Clear()
@@ -1033,7 +1033,7 @@ Public Class MainWindow
                         ' Bad beats everything else
                         m_PageStatus = clsSpellCheck.eRunStatus.Bad
                     ElseIf RunStatus = clsSpellCheck.eRunStatus.Name Then
-                        ' Browm beats maybe and good
+                        ' Name beats maybe and good
                         If m_PageStatus = clsSpellCheck.eRunStatus.Good OrElse m_PageStatus = clsSpellCheck.eRunStatus.Maybe Then
                             m_PageStatus = clsSpellCheck.eRunStatus.Name
                         End If
