@@ -30,10 +30,10 @@ Class winAbout
       ' An empty result means no newer version. Any other text is the version offered.
       Dim Ver As String = clsUpdate.CheckUpdate()
       If Ver = String.Empty Then
-        brdCurrent.visibility = Visibility.Visible
+        brdCurrent.Visibility = Visibility.Visible
       Else
-        brdNewVersion.visibility = Visibility.Visible
-        txtNewVer.text = String.Format("Version {0} is available.", Ver)
+        brdNewVersion.Visibility = Visibility.Visible
+        txtNewVer.Text = String.Format("Version {0} is available.", Ver)
       End If
 
     Catch ex As Exception : clsError.ShowError(ex)

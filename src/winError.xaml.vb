@@ -16,8 +16,8 @@ Public Class winError
   Private Sub winError_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
     Dim AssemblyInfo As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo = My.Application.Info
-    txtProgram.text = AssemblyInfo.ProductName
-    txtVersion.text = String.Format("{0}.{1}.{2}", AssemblyInfo.Version.Major, AssemblyInfo.Version.Minor, AssemblyInfo.Version.Build)
+    txtProgram.Text = AssemblyInfo.ProductName
+    txtVersion.Text = String.Format("{0}.{1}.{2}", AssemblyInfo.Version.Major, AssemblyInfo.Version.Minor, AssemblyInfo.Version.Build)
     AssemblyInfo = Nothing
     txtTime.Text = Now.ToShortDateString & " " & Now.ToLongTimeString
     txtOS.Text = My.Computer.Info.OSFullName
